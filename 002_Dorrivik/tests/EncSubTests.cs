@@ -44,7 +44,7 @@ public class EncSubTests
 		string Input = Path.Combine(Dir, "in.avi");
 		string Output = Path.Combine(Dir, "out.mp4");
 		File.Delete(Output);
-		Process.Start("ffmpeg", "-v error -f lavfi -i testsrc=d=1:s=64x48 -y " + Input).WaitForExit();
+		Process.Start("ffmpeg", "-nostdin -v error -f lavfi -i testsrc=d=1:s=64x48 -y " + Input).WaitForExit();
 		MyProject.Forms.MainFrm.Dispose();
 		string Text = Program.Start(new[] { Input, Output, "-c:v", "mpeg4" }).OutputTextBox.Text;
 		Assert.True(File.Exists(Output));
