@@ -13,6 +13,7 @@ public class EncSubTests
 
 	public EncSubTests()
 	{
+		WindowsFormsSynchronizationContext.AutoInstall = false;
 		MyProject.Forms.MainFrm.Dispose();
 		MyProject.Forms.EncSetFrm.Dispose();
 		MyProject.Forms.EncodingFrm.Dispose();
