@@ -115,6 +115,9 @@ int CreateProcess(const char *application, const char *command_line, void *proce
 	if (failed) {
 		if (pid > 0)
 			waitpid(pid, NULL, 0);
+		/* The last error, as Windows numbers it: access denied is 5; file not found is 2 in both. */
+		if (error)
+			errno = error == EACCES ? 5 : error;
 		return 0;
 	}
 	info->hProcess = info->hThread = pid;

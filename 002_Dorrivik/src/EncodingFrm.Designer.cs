@@ -1,4 +1,5 @@
 using System;
+using System.ComponentModel;
 using System.Runtime.InteropServices;
 using System.Runtime.CompilerServices;
 using System.Diagnostics;
@@ -250,6 +251,9 @@ namespace Dorrivik
             }
             WinAPI.PROCESS_INFORMATION PI = new WinAPI.PROCESS_INFORMATION();
             WinAPI.CreateProcess(null, cmdlnV, secAttrs, secAttrs, true, ProcessPriority, IntPtr.Zero, null, SI, ref PI);
+            SI.hStdInput.Close();
+            SI.hStdOutput.Close();
+            SI.hStdError.Close();
             if (PI.dwProcessId != 0 && PI.hProcess != IntPtr.Zero)
             {
 	            ProcessHandle_EI = PI.hProcess;
@@ -299,6 +303,12 @@ namespace Dorrivik
 	            GInfo();
 	            CHandle();
 	            TimeElapsedTimer.Enabled = false;
+            }
+            else
+            {
+	            InfoTextBox.Text = new Win32Exception().Message;
+	            InputHandle_EI.Close();
+	            OutputHandle_EI.Close();
             }
 		}
 
