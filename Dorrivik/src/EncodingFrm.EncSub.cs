@@ -1,7 +1,6 @@
 using System;
 using System.ComponentModel;
 using System.Runtime.InteropServices;
-using System.Runtime.CompilerServices;
 using System.Diagnostics;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
@@ -133,7 +132,6 @@ namespace Dorrivik
 					catch (Exception ex)
 					{
 						ProjectData.SetProjectError(ex);
-						Exception ex2 = ex;
 						ProjectData.ClearProjectError();
 					}
 				}
@@ -160,7 +158,6 @@ namespace Dorrivik
 					catch (Exception ex3)
 					{
 						ProjectData.SetProjectError(ex3);
-						Exception ex4 = ex3;
 						ProjectData.ClearProjectError();
 					}
 					string WAVFDEC = "";
@@ -277,7 +274,6 @@ namespace Dorrivik
 		            catch (Exception ex2)
 		            {
 			            ProjectData.SetProjectError(ex2);
-			            Exception ex5 = ex2;
 			            try
 			            {
 				            if (PipeMode)
@@ -292,10 +288,9 @@ namespace Dorrivik
 			            catch (Exception ex6)
 			            {
 				            ProjectData.SetProjectError(ex6);
-				            Exception ex7 = ex6;
 				            ProjectData.ClearProjectError();
 			            }
-			            InfoTextBox.Text = ex5.Message;
+			            InfoTextBox.Text = ex2.Message;
 			            ProjectData.ClearProjectError();
 		            }
 	            }
@@ -317,24 +312,18 @@ namespace Dorrivik
 			byte[] buf = new byte[1];
 			uint PipeSize = 0u;
 			uint xy = 0u;
-			PipeSize = 0u;
 			checked
 			{
 				if (!Information.IsNothing(OutputHandle_EI))
 				{
-					SafeFileHandle hdl = OutputHandle_EI;
 					byte[] peekBuf = null;
-					int numberOfBytesRead = 0;
 					uint bytesRead = 0u;
 					uint BytesLeft = 0u;
-					bool ok = WinAPI.PeekNamedPipe(hdl, ref peekBuf, (uint)numberOfBytesRead, out bytesRead, out PipeSize, out BytesLeft);
+					bool ok = WinAPI.PeekNamedPipe(OutputHandle_EI, ref peekBuf, 0u, out bytesRead, out PipeSize, out BytesLeft);
 					if (ok && PipeSize > 0)
 					{
-						numberOfBytesRead = (int)PipeSize + 1;
-						buf = new byte[numberOfBytesRead];
-						bool Encd;
-						Encd = WinAPI.ReadFile(OutputHandle_EI, buf, (uint)buf.Length, out xy, 0u);
-						if (Encd)
+						buf = new byte[PipeSize + 1];
+						if (WinAPI.ReadFile(OutputHandle_EI, buf, (uint)buf.Length, out xy, 0u))
 						{
 							WriteToOutputBox(Encoding.GetEncoding(0).GetString(buf, 0, (int)Math.Min(xy, (uint)buf.Length)));
 						}
