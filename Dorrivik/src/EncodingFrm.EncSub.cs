@@ -220,31 +220,31 @@ namespace Dorrivik
             int ProcessPriority;
             if (PriorityComboBox.SelectedIndex == 0)
             {
-                ProcessPriority = 64;
+                ProcessPriority = (int)ProcessPriorityClass.Idle;
             }
             else if (PriorityComboBox.SelectedIndex == 1)
             {
-                ProcessPriority = 16384;
+                ProcessPriority = (int)ProcessPriorityClass.BelowNormal;
             }
             else if (PriorityComboBox.SelectedIndex == 2)
             {
-                ProcessPriority = 32;
+                ProcessPriority = (int)ProcessPriorityClass.Normal;
             }
             else if (PriorityComboBox.SelectedIndex == 3)
             {
-                ProcessPriority = 32768;
+                ProcessPriority = (int)ProcessPriorityClass.AboveNormal;
             }
             else if (PriorityComboBox.SelectedIndex == 4)
             {
-                ProcessPriority = 128;
+                ProcessPriority = (int)ProcessPriorityClass.High;
             }
             else if (PriorityComboBox.SelectedIndex == 5)
             {
-                ProcessPriority = 256;
+                ProcessPriority = (int)ProcessPriorityClass.RealTime;
             }
             else
             {
-                ProcessPriority = 32;
+                ProcessPriority = (int)ProcessPriorityClass.Normal;
             }
             WinAPI.PROCESS_INFORMATION PI = new WinAPI.PROCESS_INFORMATION();
             WinAPI.CreateProcess(null, cmdlnV, secAttrs, secAttrs, true, ProcessPriority, IntPtr.Zero, null, SI, ref PI);
@@ -278,7 +278,7 @@ namespace Dorrivik
 			            {
 				            if (PipeMode)
 				            {
-					            WinAPI.PostMessageW((IntPtr)HWNDV, 16, (IntPtr)0L, (IntPtr)0L);
+					            WinAPI.PostMessageW((IntPtr)HWNDV, 16, IntPtr.Zero, IntPtr.Zero);
 				            }
 				            else
 				            {
@@ -325,7 +325,7 @@ namespace Dorrivik
 						buf = new byte[PipeSize + 1];
 						if (WinAPI.ReadFile(OutputHandle_EI, buf, (uint)buf.Length, out xy, 0u))
 						{
-							WriteToOutputBox(Encoding.GetEncoding(0).GetString(buf, 0, (int)Math.Min(xy, (uint)buf.Length)));
+							WriteToOutputBox(Encoding.Default.GetString(buf, 0, (int)Math.Min(xy, (uint)buf.Length)));
 						}
 					}
 				}
