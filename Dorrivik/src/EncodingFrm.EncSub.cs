@@ -19,7 +19,7 @@ namespace Dorrivik
 			CMDLNSTR = CommandV;
 			string desV = MyProject.Forms.MainFrm.EncListListView.Items[EncindexI].SubItems[10].Text;
 			string cmdlnV = "";
-			string xx;
+			string StreamMap;
 			if (FFMODE)
 			{
 				PipeMode = false;
@@ -137,22 +137,22 @@ namespace Dorrivik
 				}
 				if (Operators.CompareString(MyProject.Forms.EncSetFrm.AudioCodecComboBox.Text, "Nero AAC", false) == 0)
 				{
-					xx = "0:0";
+					StreamMap = "0:0";
 					try
 					{
-						xx = Strings.Split(MyProject.Forms.MainFrm.EncListListView.Items[EncindexI].SubItems[8].Text, "#", -1, CompareMethod.Binary)[1];
-						xx = Strings.Split(xx, ":", -1, CompareMethod.Binary)[0] + ":" + Strings.Split(xx, ":", -1, CompareMethod.Binary)[1];
-						if (Strings.InStr(xx, "(", CompareMethod.Text) != 0)
+						StreamMap = Strings.Split(MyProject.Forms.MainFrm.EncListListView.Items[EncindexI].SubItems[8].Text, "#", -1, CompareMethod.Binary)[1];
+						StreamMap = Strings.Split(StreamMap, ":", -1, CompareMethod.Binary)[0] + ":" + Strings.Split(StreamMap, ":", -1, CompareMethod.Binary)[1];
+						if (Strings.InStr(StreamMap, "(", CompareMethod.Text) != 0)
 						{
-							xx = Strings.Split(xx, "(", -1, CompareMethod.Binary)[0];
+							StreamMap = Strings.Split(StreamMap, "(", -1, CompareMethod.Binary)[0];
 						}
-						if (Strings.InStr(xx, "[", CompareMethod.Text) != 0)
+						if (Strings.InStr(StreamMap, "[", CompareMethod.Text) != 0)
 						{
-							xx = Strings.Split(xx, "[", -1, CompareMethod.Binary)[0];
+							StreamMap = Strings.Split(StreamMap, "[", -1, CompareMethod.Binary)[0];
 						}
-						if (Strings.InStr(xx, "(", CompareMethod.Text) != 0)
+						if (Strings.InStr(StreamMap, "(", CompareMethod.Text) != 0)
 						{
-							xx = Strings.Split(xx, "(", -1, CompareMethod.Binary)[0];
+							StreamMap = Strings.Split(StreamMap, "(", -1, CompareMethod.Binary)[0];
 						}
 					}
 					catch (Exception ex3)
@@ -175,11 +175,11 @@ namespace Dorrivik
 					}
 					else if (SubEx && Operators.CompareString(FileSystem.Dir(SubStr, FileAttribute.Normal), "", false) != 0)
 					{
-						cmdlnV = FunctionCls.AppInfoDirectoryPath + "\\ffmpeg\\" + MyProject.Forms.MainFrm.ffmpegbin + m2PASSTR + MTThrOptA + " -y -i \"" + InPATHV + "\"" + WAVFDEC + " -i \"" + OutPATHV + "A\"" + MTThrOptA + timeOPT + " -i \"" + SubStr + "\"" + TimeSS + " -map " + xx + " -map 1:0 " + CommandV + SSTV_Out + " -acodec copy -scodec mov_text -map 2:0 \"" + OutPATHV + "\"";
+						cmdlnV = FunctionCls.AppInfoDirectoryPath + "\\ffmpeg\\" + MyProject.Forms.MainFrm.ffmpegbin + m2PASSTR + MTThrOptA + " -y -i \"" + InPATHV + "\"" + WAVFDEC + " -i \"" + OutPATHV + "A\"" + MTThrOptA + timeOPT + " -i \"" + SubStr + "\"" + TimeSS + " -map " + StreamMap + " -map 1:0 " + CommandV + SSTV_Out + " -acodec copy -scodec mov_text -map 2:0 \"" + OutPATHV + "\"";
 					}
 					else
 					{
-						cmdlnV = FunctionCls.AppInfoDirectoryPath + "\\ffmpeg\\" + MyProject.Forms.MainFrm.ffmpegbin + m2PASSTR + MTThrOptA + " -y -i \"" + InPATHV + "\"" + WAVFDEC + " -i \"" + OutPATHV + "A\" -map " + xx + " -map 1:0 " + CommandV + SSTV_Out + " -acodec copy \"" + OutPATHV + "\"";
+						cmdlnV = FunctionCls.AppInfoDirectoryPath + "\\ffmpeg\\" + MyProject.Forms.MainFrm.ffmpegbin + m2PASSTR + MTThrOptA + " -y -i \"" + InPATHV + "\"" + WAVFDEC + " -i \"" + OutPATHV + "A\" -map " + StreamMap + " -map 1:0 " + CommandV + SSTV_Out + " -acodec copy \"" + OutPATHV + "\"";
 					}
 				}
 				else
@@ -311,7 +311,7 @@ namespace Dorrivik
 		{
 			byte[] buf = new byte[1];
 			uint PipeSize = 0u;
-			uint xy = 0u;
+			uint numberOfBytesRead = 0u;
 			checked
 			{
 				if (!Information.IsNothing(OutputHandle_EI))
@@ -323,9 +323,9 @@ namespace Dorrivik
 					if (ok && PipeSize > 0)
 					{
 						buf = new byte[PipeSize + 1];
-						if (WinAPI.ReadFile(OutputHandle_EI, buf, (uint)buf.Length, out xy, 0u))
+						if (WinAPI.ReadFile(OutputHandle_EI, buf, (uint)buf.Length, out numberOfBytesRead, 0u))
 						{
-							WriteToOutputBox(Encoding.Default.GetString(buf, 0, (int)Math.Min(xy, (uint)buf.Length)));
+							WriteToOutputBox(Encoding.Default.GetString(buf, 0, (int)Math.Min(numberOfBytesRead, (uint)buf.Length)));
 						}
 					}
 				}
